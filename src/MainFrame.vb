@@ -68,7 +68,7 @@ Public Class MainFrame
     Private Declare Function apConvertPage Lib "pdf2image.dll" (ByVal nHandle As Integer, ByVal nPageNo As Integer) As Integer
     Private Declare Function apConvertPageToStream Lib "pdf2image.dll" (ByVal nHandle As Integer, ByVal nPageNo As Integer, ByRef pImageStream As Integer, ByRef nSize As Integer) As Integer
     Private Declare Function apSetProperty Lib "pdf2image.dll" (ByVal nHandle As Integer, ByVal nIndex As Integer, ByVal lpValue As String, ByVal nValue As Integer, ByVal nOther As Integer) As Integer
-    Private Declare Function apGetProperty Lib "pdf2image.dll" (ByVal nHandle As Integer, ByVal nIndex As Integer, ByRef lpValue As String, ByRef nValue As Integer) As Integer
+    Private Declare Function apGetProperty Lib "pdf2image.dll" (ByVal nHandle As Integer, ByVal nIndex As Integer, ByVal lpValue As String, ByRef nValue As Integer) As Integer
     'Kernel外部函数
     Private Declare Function GetTickCount Lib "kernel32" Alias "GetTickCount" () As Integer
     Private Declare Function GetCurrentProcess Lib "kernel32" Alias "GetCurrentProcess" () As Integer
