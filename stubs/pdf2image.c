@@ -1,12 +1,13 @@
 /* Stand-in for the Windows PDF-to-image library pdf2image.dll: Mono loads libpdf2image.so for it.
    Written from MainFrame's calls, with only the members that it calls. Poppler opens and renders
-   the pages; libjpeg writes them. Values and codes are MainFrame's constants. */
+   the pages; libjpeg and libtiff write them. Values and codes are MainFrame's constants. */
 #include <limits.h>
 #include <stdio.h>
 #include <string.h>
 #include <unistd.h>
 #include <jpeglib.h>
 #include <poppler.h>
+#include <tiffio.h>
 
 #define AP_PROP_OUTDIR 1
 #define AP_PROP_PREFIX 2
@@ -14,9 +15,14 @@
 #define AP_PROP_XDPI 7
 #define AP_PROP_YDPI 8
 #define AP_PROP_QUALITY 9
+#define AP_PROP_COMPRESSION 10
+#define AP_PROP_MULTIPAGES 11
 #define AP_PROP_PAGECOUNT 20
 
+#define AP_TIFF_COMPRESSION_LZW 1
+
 #define AP_IMAGE_JPG 4
+#define AP_IMAGE_TIF 7
 
 #define RTN_OK 1
 #define ERR_OVER_MAXTHREADS -1
@@ -33,7 +39,8 @@ typedef struct {
     PopplerDocument *doc;
     char outdir[PATH_MAX];
     char prefix[PATH_MAX];
-    int imagetype, xdpi, ydpi, quality;
+    int imagetype, xdpi, ydpi, quality, compression, multipages;
+    TIFF *tiff; /* the multipage file that the pages go into, until apClose */
 } Document;
 
 /* The fixed table of open documents; a handle is its index plus one. */
@@ -93,6 +100,8 @@ int apSetProperty(int handle, int index, const char *lpValue, int nValue, int nO
     case AP_PROP_XDPI: d->xdpi = nValue; break;
     case AP_PROP_YDPI: d->ydpi = nValue; break;
     case AP_PROP_QUALITY: d->quality = nValue; break;
+    case AP_PROP_COMPRESSION: d->compression = nValue; break;
+    case AP_PROP_MULTIPAGES: d->multipages = nValue != 0; break;
     }
     return RTN_OK;
 }
@@ -107,9 +116,24 @@ int apGetProperty(int handle, int index, char *lpValue, int *nValue)
     return RTN_OK;
 }
 
-static int write_jpeg(Document *d, const char *path, cairo_surface_t *surface)
+/* Row y of the rendered page as 8-bit RGB. */
+static void rgb_row(cairo_surface_t *surface, int y, unsigned char *row)
 {
+    guint32 *source = (guint32 *)(cairo_image_surface_get_data(surface)
+                                  + y * cairo_image_surface_get_stride(surface));
+    for (int x = 0; x < cairo_image_surface_get_width(surface); x++) {
+        row[3 * x] = source[x] >> 16;
+        row[3 * x + 1] = source[x] >> 8;
+        row[3 * x + 2] = source[x];
+    }
+}
+
+/* The page as PREFIX<page>.jpg. */
+static int write_jpeg(Document *d, int page, cairo_surface_t *surface)
+{
+    char *path = g_strdup_printf("%s/%s%d.jpg", d->outdir, d->prefix, page);
     FILE *out = fopen(path, "wb");
+    g_free(path);
     if (!out)
         return ERR_CONVERT_FAILURE;
     struct jpeg_compress_struct jpeg;
@@ -128,22 +152,57 @@ static int write_jpeg(Document *d, const char *path, cairo_surface_t *surface)
     jpeg.Y_density = d->ydpi;
     jpeg_start_compress(&jpeg, TRUE);
 
-    unsigned char *pixels = cairo_image_surface_get_data(surface);
-    int stride = cairo_image_surface_get_stride(surface);
     JSAMPLE *row = g_malloc(jpeg.image_width * 3);
     while (jpeg.next_scanline < jpeg.image_height) {
-        guint32 *source = (guint32 *)(pixels + jpeg.next_scanline * stride);
-        for (JDIMENSION x = 0; x < jpeg.image_width; x++) {
-            row[3 * x] = source[x] >> 16;
-            row[3 * x + 1] = source[x] >> 8;
-            row[3 * x + 2] = source[x];
-        }
+        rgb_row(surface, jpeg.next_scanline, row);
         jpeg_write_scanlines(&jpeg, &row, 1);
     }
     g_free(row);
     jpeg_finish_compress(&jpeg);
     jpeg_destroy_compress(&jpeg);
     return fclose(out) == 0 ? RTN_OK : ERR_CONVERT_FAILURE;
+}
+
+/* The page as PREFIX<page>.tif or, with MULTIPAGES on, as the next page of PREFIX.tif. */
+static int write_tiff(Document *d, int page, cairo_surface_t *surface)
+{
+    TIFF *tiff = d->tiff;
+    if (!tiff) {
+        char *path = d->multipages ? g_strdup_printf("%s/%s.tif", d->outdir, d->prefix)
+                                   : g_strdup_printf("%s/%s%d.tif", d->outdir, d->prefix, page);
+        tiff = TIFFOpen(path, "w");
+        g_free(path);
+        if (!tiff)
+            return ERR_CONVERT_FAILURE;
+    }
+    int width = cairo_image_surface_get_width(surface);
+    int height = cairo_image_surface_get_height(surface);
+    TIFFSetField(tiff, TIFFTAG_IMAGEWIDTH, width);
+    TIFFSetField(tiff, TIFFTAG_IMAGELENGTH, height);
+    TIFFSetField(tiff, TIFFTAG_BITSPERSAMPLE, 8);
+    TIFFSetField(tiff, TIFFTAG_SAMPLESPERPIXEL, 3);
+    TIFFSetField(tiff, TIFFTAG_PHOTOMETRIC, PHOTOMETRIC_RGB);
+    TIFFSetField(tiff, TIFFTAG_PLANARCONFIG, PLANARCONFIG_CONTIG);
+    TIFFSetField(tiff, TIFFTAG_COMPRESSION,
+                 d->compression == AP_TIFF_COMPRESSION_LZW ? COMPRESSION_LZW : COMPRESSION_NONE);
+    TIFFSetField(tiff, TIFFTAG_RESOLUTIONUNIT, RESUNIT_INCH);
+    TIFFSetField(tiff, TIFFTAG_XRESOLUTION, (float)d->xdpi);
+    TIFFSetField(tiff, TIFFTAG_YRESOLUTION, (float)d->ydpi);
+    TIFFSetField(tiff, TIFFTAG_ROWSPERSTRIP, TIFFDefaultStripSize(tiff, 0));
+
+    int ok = 1;
+    unsigned char *row = g_malloc(width * 3);
+    for (int y = 0; y < height && ok; y++) {
+        rgb_row(surface, y, row);
+        ok = TIFFWriteScanline(tiff, row, y, 0) == 1;
+    }
+    g_free(row);
+    ok = ok && TIFFWriteDirectory(tiff);
+    if (d->multipages)
+        d->tiff = tiff;
+    else
+        TIFFClose(tiff);
+    return ok ? RTN_OK : ERR_CONVERT_FAILURE;
 }
 
 int apConvertPage(int handle, int page)
@@ -153,7 +212,8 @@ int apConvertPage(int handle, int page)
         return ERR_INVALID_HANDLE;
     if (page < 1 || page > poppler_document_get_n_pages(d->doc))
         return ERR_INVALID_PAGE;
-    if (d->imagetype != AP_IMAGE_JPG || g_mkdir_with_parents(d->outdir, 0777) != 0)
+    if ((d->imagetype != AP_IMAGE_JPG && d->imagetype != AP_IMAGE_TIF)
+        || g_mkdir_with_parents(d->outdir, 0777) != 0)
         return ERR_CONVERT_FAILURE;
 
     /* The page on white, at XDPI x YDPI dots per inch; a PDF point is 1/72 inch. */
@@ -171,9 +231,8 @@ int apConvertPage(int handle, int page)
     g_object_unref(p);
     cairo_surface_flush(surface);
 
-    char *path = g_strdup_printf("%s/%s%d.jpg", d->outdir, d->prefix, page);
-    int result = write_jpeg(d, path, surface);
-    g_free(path);
+    int result = d->imagetype == AP_IMAGE_TIF ? write_tiff(d, page, surface)
+                                              : write_jpeg(d, page, surface);
     cairo_surface_destroy(surface);
     return result;
 }
@@ -183,6 +242,8 @@ int apClose(int handle)
     Document *d = find(handle);
     if (!d)
         return ERR_INVALID_HANDLE;
+    if (d->tiff)
+        TIFFClose(d->tiff);
     g_object_unref(d->doc);
     d->doc = NULL;
     return RTN_OK;

@@ -60,6 +60,21 @@ Public Class MainFrameTest
     End Sub
 
     <Fact>
+    Public Sub Demo2WritesOneLzwTiffOfAllPages()
+        ClickIn("sample.pdf", "Demo2")
+        AssertImage("demo2/myimgaaa.tif", ImageFormat.Tiff, 3)
+        Using image As Image = Image.FromFile("demo2/myimgaaa.tif")
+            For page As Integer = 0 To 2
+                image.SelectActiveFrame(FrameDimension.Page, page)
+                ' TIFF tag 259, Compression: 5 is LZW.
+                Assert.Equal(5S, BitConverter.ToInt16(image.GetPropertyItem(259).Value, 0))
+            Next
+        End Using
+        Assert.Equal(100, Bar)
+        Assert.StartsWith("Conversion successful", Message)
+    End Sub
+
+    <Fact>
     Public Sub Demo1ReportsSourcesThatCannotBeOpened()
         ClickIn(Nothing, "Demo1")
         Assert.Equal("Source pdf file unexist!", Message)
