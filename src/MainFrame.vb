@@ -88,8 +88,7 @@ Public Class MainFrame
         ' The relative path is resolved against the working directory. Both passwords are left
         ' empty.
         hdoc = apOpen("sample.pdf", "", "")
-        ' Only these four negative codes end the click before any property is set or any file is
-        ' written.
+        ' A negative code ends the click before any property is set or any file is written.
         Select Case hdoc
             Case ERR_OVER_MAXTHREADS
                 MsgBox("Over the limit amount of threads,please waiting!")
@@ -102,6 +101,9 @@ Public Class MainFrame
                 Exit Sub
             Case ERR_FILE_RESTRICTED
                 MsgBox("Source pdf file restricted!")
+                Exit Sub
+            Case Is < 0
+                MsgBox("Source pdf file open failed!")
                 Exit Sub
             Case Else
         End Select
@@ -124,13 +126,18 @@ Public Class MainFrame
         ' progress bar keeps its old value. The bar's value is i/nPageCount*100, converted to
         ' Integer by rounding; for example, page 1 of 3 gives 33.33, which becomes 33.
         For i As Integer = 1 To nPageCount
-            apConvertPage(hdoc, i)
+            If apConvertPage(hdoc, i) <> RTN_OK Then
+                apClose(hdoc)
+                MsgBox("Conversion failed at page " & i & "!")
+                Exit Sub
+            End If
 
             '设置进度条进度
             m_ProgressBar.Value = i * 1 / (nPageCount * 1) * 100
         Next
 
-        ' The handle is closed only after the last page has been converted.
+        ' The handle is closed after the last page has been converted, or at the first page that
+        ' fails.
         apClose(hdoc)
 
         'get tickcount to nEnd
@@ -171,6 +178,9 @@ Public Class MainFrame
             Case ERR_FILE_RESTRICTED
                 MsgBox("Source pdf file restricted!")
                 Exit Sub
+            Case Is < 0
+                MsgBox("Source pdf file open failed!")
+                Exit Sub
             Case Else
         End Select
 
@@ -188,7 +198,11 @@ Public Class MainFrame
 
         apGetProperty(hdoc, AP_PROP_PAGECOUNT, "", nPageCount)
         For i As Integer = 1 To nPageCount
-            apConvertPage(hdoc, i)
+            If apConvertPage(hdoc, i) <> RTN_OK Then
+                apClose(hdoc)
+                MsgBox("Conversion failed at page " & i & "!")
+                Exit Sub
+            End If
 
             '设置进度条进度
             m_ProgressBar.Value = i * 1 / (nPageCount * 1) * 100
