@@ -41,11 +41,8 @@ Public Class MainFrame
     Private Const AP_IMAGE_GIF = 6
     Private Const AP_IMAGE_TIF = 7
     Private Const AP_IMAGE_PCX = 8
-    ''' <summary>
-    ''' These are aliases with the same values as AP_IMAGE_JPG and AP_IMAGE_TIF.
-    ''' </summary>
-    Private Const AP_IMAGE_JPEG = 4
-    Private Const AP_IMAGE_TIFF = 7
+    Private Const AP_IMAGE_JPEG = AP_IMAGE_JPG
+    Private Const AP_IMAGE_TIFF = AP_IMAGE_TIF
 
     Private Const RTN_OK = 1
     Private Const ERR_UNKNOWN = -99
