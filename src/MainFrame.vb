@@ -130,7 +130,7 @@ Public Class MainFrame
             End If
 
             '设置进度条进度
-            m_ProgressBar.Value = i * 1 / (nPageCount * 1) * 100
+            m_ProgressBar.Value = i / nPageCount * 100
         Next
 
         ' The handle is closed after the last page has been converted, or at the first page that
@@ -202,7 +202,7 @@ Public Class MainFrame
             End If
 
             '设置进度条进度
-            m_ProgressBar.Value = i * 1 / (nPageCount * 1) * 100
+            m_ProgressBar.Value = i / nPageCount * 100
         Next
 
         apClose(hdoc)
